@@ -11,6 +11,16 @@ using iTextSharp.text.pdf;
 //分割プログラム管理部
 namespace BunkatsuKun
 {
+	static class Program
+	{
+		//引数：分割元PDF、1ページ目の分割後PDF、2ページ目の分割後PDF…　戻り値は分割結果
+		[STAThread]
+		static int Main(string[] args)
+		{
+			return new MainForm().DividePdfMain(args[0], args, args.Length - 1);
+		}
+	}
+
 	public class MainForm:Form
 	{
 		private const string RYUSEI    = "流星くん -for Mail- Ver2.1";

@@ -121,10 +121,10 @@ namespace MSWE
                     case MSW.AuthType.Login:
                         authenticator = new AuthLogin(User, Pass);
                         break;
-                    case MSW.AuthType.CramMd5:
+                    case MSW.AuthType.CramMD5:
                         authenticator = new AuthCramMd5(User, Pass);
                         break;
-                    case MSW.AuthType.POP_BEFORE_SMTP:
+                    case MSW.AuthType.PopBeforeSmtp:
                         throw new MSW.MSWException(-2, "Pop Before SMTPには対応していません");
                     default:
                         throw new MSW.MSWException(-2, "認証方法が不正です。お問い合わせください");                        
@@ -133,20 +133,20 @@ namespace MSWE
                 TKMP.Net.SmtpClient client = new TKMP.Net.SmtpClient(Host, Port, authenticator);
                 switch (Ssl)
                 {
-                    case MSW.SSLType.Off:
+                    case MSW.SSLType.NONE:
                         client.AuthenticationProtocol = AuthenticationProtocols.None;
                         break;
                     case MSW.SSLType.StartTLS:
                         client.AuthenticationProtocol = AuthenticationProtocols.TLS;
                         break;
-                    case MSW.SSLType.StartTLSNoCheck:
+                    case MSW.SSLType.StartTLS_NoCheck:
                         client.AuthenticationProtocol = AuthenticationProtocols.TLS;
                         client.CertificateValidation += SmtpCertificateValidationNoCheck;
                         break;
-                    case MSW.SSLType.SSL:
+                    case MSW.SSLType.SmtpOverSSL:
                         client.AuthenticationProtocol = AuthenticationProtocols.SSL;
                         break;
-                    case MSW.SSLType.SSLNoCheck:
+                    case MSW.SSLType.SmtpOverSSL_NoCheck:
                         client.AuthenticationProtocol = AuthenticationProtocols.SSL;
                         client.CertificateValidation += SmtpCertificateValidationNoCheck;
                         break;

@@ -175,7 +175,7 @@ Public Class ComClass1
             ' Val returns 0 for non-numeric text.
             Dim IPort As Integer = CInt(Val(setup(5)))
             ' Only "1" selects basic auth; any other value means no auth.
-            Dim IAuth As MSW.AuthType = CType(IIf(setup(6) = "1", MSW.AuthType.basic, MSW.AuthType.none), MSW.AuthType)
+            Dim IAuth As MSW.AuthType = CType(IIf(setup(6) = "1", MSW.AuthType.Auto, MSW.AuthType.none), MSW.AuthType)
             Dim ISmtpUser As String = setup(7)
             Dim ISmtpPass As String = setup(8)
             Dim ITimeout As Integer = CInt(Val(setup(11)))
@@ -199,11 +199,11 @@ Public Class ComClass1
             ' Any value other than "1" to "4" leaves SSL off.
             Select Case ISsl
                 Case "1"
-                    IsslStatus = MSW.SSLType.SSL
+                    IsslStatus = MSW.SSLType.SmtpOverSSL
                 Case "2"
-                    IsslStatus = MSW.SSLType.TLS
+                    IsslStatus = MSW.SSLType.StartTLS
                 Case "3"
-                    IsslStatus = MSW.SSLType.Imps
+                    IsslStatus = MSW.SSLType.SmtpOverSSL
                 Case "4"
                     IsslStatus = MSW.SSLType.StartTLS
             End Select
