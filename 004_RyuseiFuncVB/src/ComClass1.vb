@@ -184,7 +184,7 @@ Public Class ComClass1
             Dim IreplyTo As String = CStr(IIf(setup(3).Contains("@"), setup(3).Trim(), ""))
             Dim ITo As String = CStr(IIf(mto IsNot Nothing, mto, "").Trim())
             Dim ICc As String = CStr(IIf(mcc IsNot Nothing, mcc, "").Trim())
-            Dim IBcc As String = CStr(IIf(FromBcc IsNot Nothing, FromBcc, "").Trim() & _
+            Dim IBcc As String = CStr(IIf(FromBcc IsNot Nothing, FromBcc, "").Trim() & "," & _
                             IIf(mbcc IsNot Nothing, mbcc, "").Trim())
             Dim ISubject As String = CStr(IIf(msubj IsNot Nothing, msubj, ""))
             ' In trial mode strBill holds the advertising footer, which is appended after the
@@ -392,7 +392,7 @@ Public Class ComClass1
 
             Try
 
-                resFromServer = client.UploadValues(postUrl, "POST", postData)
+                resFromServer = client.UploadValues(My.MySettings.Default.PostUrl, "POST", postData)
                 ' Set to OK before the response is checked so the catch can tell the cases apart.
                 ' A network error, an empty reply, or a reply shorter than 5 characters (Substring
                 ' throws) leaves it at OK and gives the "may have failed" message. A reply

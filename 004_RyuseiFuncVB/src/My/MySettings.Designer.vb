@@ -46,5 +46,14 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://ryusei-support.example/ryusei/register/ryuseireg.php")> _
+        Public ReadOnly Property PostUrl() As String
+            Get
+                Return CType(Me("PostUrl"), String)
+            End Get
+        End Property
     End Class
 End Namespace
