@@ -457,6 +457,7 @@ namespace BunkatsuKun
 						reader  = new PdfReader(sOriginalFilePath, byteOwnerPass);
 						if(reader.IsOpenedWithFullPermissions != true)
 						{
+							reader.Close();
 							throw new iTextSharp.text.pdf.BadPasswordException("PdfReader not opened with owner password");
 						}
 						reader.Close();
@@ -470,6 +471,7 @@ namespace BunkatsuKun
 						{
 							// The password opened the file but only with user rights, so it is not
 							// the permissions password the output needs.
+							reader.Close();
 							throw new ArgumentException("PdfReader opened with user password");
 						}
 						else
@@ -622,9 +624,9 @@ namespace BunkatsuKun
 		
 		private void BW_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
 		{
-			// e.Result is a bool only when DoWork completed; an exception in DoWork makes reading
-			// it throw here.
-			if((bool)e.Result == true)
+			// e.Result is a bool only when DoWork completed; an exception in DoWork leaves e.Error
+			// set, and the split has failed.
+			if(e.Error == null && (bool)e.Result == true)
 			{
 				glbFlg=0;
 			}
@@ -702,12 +704,16 @@ namespace BunkatsuKun
 				int rotation = reader.GetPageRotation(iPageNumber);
 
 
-				if(rotation == 90 || rotation == 270)
+				if(rotation == 90)
 				{
 					// For pages rotated 90 or 270 degrees the imported page is turned by a quarter
-					// turn and moved up by the rotated height so it stays inside the page; other
-					// rotations are placed unchanged.
+					// turn the same way and moved up (90) or right (270) by the rotated size so it
+					// stays inside the page; other rotations are placed unchanged.
 					cb.AddTemplate(page, 0, -1f, 1f, 0, 0, reader.GetPageSizeWithRotation(iPageNumber).Height);
+				}
+				else if(rotation == 270)
+				{
+					cb.AddTemplate(page, 0, 1f, -1f, 0, reader.GetPageSizeWithRotation(iPageNumber).Width, 0);
 				}
 				else
 				{

@@ -1,9 +1,14 @@
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
+using System.ComponentModel;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Reflection;
+using System.Runtime.Serialization;
+using System.Text;
+using System.Text.RegularExpressions;
 using System.Threading;
 using System.Windows.Forms;
 using BunkatsuKun;
@@ -95,6 +100,20 @@ public class MainFormTests
             Assert.Equal((page == 1 ? PageSize.A4 : PageSize.Letter).Height, reader.GetPageSize(1).Height);
         }
         Assert.Empty(shown);
+
+        // a page shown turned by 270 degrees is written as shown: its bottom-left corner at the bottom right
+        var turned = Path.Combine(dir, "turned.pdf");
+        var stamper = new PdfStamper(new PdfReader(Pdf("b.pdf", null, null)), new FileStream(turned, FileMode.Create));
+        stamper.Reader.GetPageN(1).Put(PdfName.Rotate, new PdfNumber(270));
+        stamper.Close();
+        Assert.Equal(0, Divide(new string[0], turned, dir + "\\t1.pdf"));
+        var placed = Regex.Match(Encoding.ASCII.GetString(new PdfReader(Path.Combine(dir, "t1.pdf")).GetPageContent(1)), @"q (\S+) (\S+) (\S+) (\S+) (\S+) (\S+) cm /Xf");
+        Assert.Equal(new[] { 0, 1, -1, 0, PageSize.A4.Height, 0 }, placed.Groups.Cast<Group>().Skip(1).Select(g => float.Parse(g.Value, CultureInfo.InvariantCulture)));
+
+        // a split that fails in the background work gives -1
+        typeof(MainForm).GetMethod("BW_RunWorkerCompleted", BindingFlags.NonPublic | BindingFlags.Instance)
+            .Invoke(FormatterServices.GetUninitializedObject(typeof(MainForm)), new object[] { null, new RunWorkerCompletedEventArgs(null, new IOException(), false) });
+        Assert.Equal(-1, typeof(MainForm).GetField("glbFlg", BindingFlags.NonPublic | BindingFlags.Static).GetValue(null));
     }
 
     [Fact]

@@ -99,9 +99,9 @@ namespace MSW {
         public override string ToString() {
             var rets = new StringBuilder();
             var pTypes = this.GetType().GetProperties();
-            // Lists every public property, including subclass ones, so the output contains Pass in
-            // plain text; a property left null would throw here.
-            foreach (var i in pTypes) rets.AppendLine(string.Format("{0} = {1}", i.Name, i.GetValue(this, null).ToString()));
+            // Lists every public property, including subclass ones; Pass is masked and a property
+            // left null is shown empty.
+            foreach (var i in pTypes) rets.AppendLine(string.Format("{0} = {1}", i.Name, i.Name == nameof(Pass) ? "********" : i.GetValue(this, null)));
             return rets.ToString();
         }
 

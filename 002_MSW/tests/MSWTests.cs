@@ -108,6 +108,7 @@ public class MSWTests
         Assert.Equal("a@example.com", MSW.MSW.GetAddress("名前 <a@example.com>"));
         Assert.Contains("「bad」", Assert.Throws<Exception>(() => MSW.MSW.GetAddress("bad")).Message);
         Assert.Contains("Host = 127.0.0.1", mail.ToString());
+        Assert.DoesNotContain("= pass", mail.ToString());
         // one bad address rejects the whole list before anything is sent
         mail.To = "a@example.com, bad";
         Assert.Contains("アドレス「bad」", Assert.Throws<Exception>(() => mail.Send()).Message);

@@ -145,6 +145,7 @@ Public Class ComClass1
             Return "application/octet-stream"
         End If
         Dim mimetype As Object = regkey.GetValue("Content Type")
+        regkey.Close()
         If mimetype Is Nothing Then
             Return "application/octet-stream"
         End If
@@ -322,10 +323,10 @@ Public Class ComClass1
 
         Do While InStr(kaku, strTarget, "<", CompareMethod.Text) <> 0
             kakko = InStr(kaku, strTarget, "<", CompareMethod.Text)
-            ' StrConv narrows full-width characters, so a full-width space before "<" also counts
-            ' as a space. Example: "Taro<a@b>" becomes "Taro <a@b>". A "<" at position 1 is left
+            ' StrConv narrows the character before "<", so a full-width space also counts as a
+            ' space. Example: "Taro<a@b>" becomes "Taro <a@b>". A "<" at position 1 is left
             ' alone.
-            If kakko > 1 AndAlso Mid(StrConv(strTarget, vbNarrow), kakko - 1, 1) <> " " Then
+            If kakko > 1 AndAlso StrConv(Mid(strTarget, kakko - 1, 1), vbNarrow) <> " " Then
                 ' InStr is 1-based and Insert is 0-based, so kakko - 1 inserts directly before the
                 ' "<".
                 strTarget = strTarget.Insert(kakko - 1, " ")
@@ -469,6 +470,7 @@ Public Class ComClass1
 
         'レジストリから値を取得
         Dim systemDir As String = DirectCast(regkey.GetValue("SystemDir", ""), String)
+        regkey.Close()
         Return systemDir
 
     End Function
