@@ -230,11 +230,10 @@ namespace BunkatsuKun
 				if(System.IO.File.Exists(sAfterFilePath))
 				{
 					//		既存ファイルが開かれているかどうかの調査
-					FileStream stream = null;
 					FileInfo   fi     = new FileInfo(sAfterFilePath);
 					// Opening for read-write throws IOException when another program holds the
 					// file, which is caught below and stops the split.
-					stream  = fi.Open(FileMode.Open);
+					FileStream stream = fi.Open(FileMode.Open);
 					stream.Close();
 				}
 			}
@@ -293,19 +292,18 @@ namespace BunkatsuKun
 
 		try
 		{
-			PdfReader reader = null;
-			reader  = new PdfReader(sOriginalFilePath);
+			PdfReader reader = new PdfReader(sOriginalFilePath);
 			// Full permissions means no restriction, so no password is needed; otherwise only
 			// editing is locked and the owner password is asked for.
 			if(reader.IsOpenedWithFullPermissions == true)
 			{
-				securityLevel = 1;
+				securityLevel = NO_SECURITY;
 				reader.Close();
 				iRet = fnPreDividePdf_Pass(false, sOriginalFilePath, sFilePathes, rowCount);
 			}
 			else
 			{
-				securityLevel = 2;
+				securityLevel = EDIT_SECURITY;
 				reader.Close();
 				iRet = fnPreDividePdf_Pass(true, sOriginalFilePath, sFilePathes, rowCount);
 				if(iRet == -1)
@@ -318,7 +316,7 @@ namespace BunkatsuKun
 		{
 			// The file cannot be opened at all without a password, so the user password is asked
 			// for.
-			securityLevel = 3;
+			securityLevel = OPEN_SECURITY;
 			iRet = fnPreDividePdf_Pass(true, sOriginalFilePath, sFilePathes, rowCount);
 			if(iRet == -1)
 			{
@@ -368,8 +366,7 @@ namespace BunkatsuKun
 			// fnGetPassword means cancel or three failed tries.
 			if(YNpass)
 			{
-				Password Pass;
-				Pass = fnGetPassword(sOriginalFilePath);
+				Password Pass = fnGetPassword(sOriginalFilePath);
 				if(Pass.byteUserPass != null  ||  Pass.byteOwnerPass != null)
 				{
 					switch(securityLevel)
@@ -568,10 +565,9 @@ namespace BunkatsuKun
 			SendBW sg  = (SendBW)e.Argument;
 	
 			//reading the pdf document
-			PdfReader reader = null;
 			// Only the owner password is passed; for OPEN_SECURITY fnGetPassword stores the
 			// entered password in byteOwnerPass, so the reader still opens.
-			reader = new PdfReader(sg.sOriginalFilePath, sg.byteOwnerPass);
+			PdfReader reader = new PdfReader(sg.sOriginalFilePath, sg.byteOwnerPass);
 			
 
 			//creating dividePdf files
@@ -589,8 +585,8 @@ namespace BunkatsuKun
 				else
 				{
 					bool blnRet1;
-					// 1 is NO_SECURITY; outputs are then written without passwords.
-					if(securityLevel == 1)
+					// With NO_SECURITY the outputs are written without passwords.
+					if(securityLevel == NO_SECURITY)
 					{
 						blnRet1 = fnCreateDividePdfFile(reader, (string)sg.sFilePathes[i], i, null, null);
 					}
@@ -656,8 +652,8 @@ namespace BunkatsuKun
 				PdfWriter writer=PdfWriter.GetInstance(document, new FileStream(sFilePath, FileMode.Create));
 				
 
-				//PDFファイルのセキュリティを付与							//	１は制限なしの意
-				if(securityLevel != 1)
+				//PDFファイルのセキュリティを付与
+				if(securityLevel != NO_SECURITY)
 				{
 					string sUser  = "";
 					string sOwner = "";
@@ -672,11 +668,7 @@ namespace BunkatsuKun
 						sOwner = System.Text.Encoding.ASCII.GetString(byteOwnerPass);
 					}
 					
-					bool bol128Key = false;
-					if(reader.Is128Key())
-					{
-						bol128Key = true;
-					}
+					bool bol128Key = reader.Is128Key();
 					switch(securityLevel)
 					{
 						// Reusing reader.Permissions and the key length makes each output keep the
