@@ -176,7 +176,7 @@ Public Class ComClass1
             ' Val returns 0 for non-numeric text.
             Dim IPort As Integer = CInt(Val(setup(5)))
             ' Only "1" selects basic auth; any other value means no auth.
-            Dim IAuth As MSW.AuthType = CType(IIf(setup(6) = "1", MSW.AuthType.Auto, MSW.AuthType.none), MSW.AuthType)
+            Dim IAuth As MSW.AuthType = CType(IIf(setup(6) = "1", MSW.AuthType.Auto, MSW.AuthType.None), MSW.AuthType)
             Dim ISmtpUser As String = setup(7)
             Dim ISmtpPass As String = setup(8)
             Dim ITimeout As Integer = CInt(Val(setup(11)))
@@ -193,10 +193,10 @@ Public Class ComClass1
             Dim IBody As String = CStr(IIf(mtxt IsNot Nothing, mtxt, "") _
                 & IIf(strBill IsNot Nothing, strBill, ""))
             Dim ISsl As String = setup(9)
-            Dim ISslType As Integer = CInt(Val(setup(13)))
+            Dim IMaxBytes As Integer = CInt(Val(setup(13)))
             Dim strAttaches As String = CStr(IIf(mattach IsNot Nothing, mattach, "").Trim())
 
-            Dim IsslStatus As MSW.SSLType = MSW.SSLType.none
+            Dim IsslStatus As MSW.SSLType = MSW.SSLType.NONE
             ' Any value other than "1" to "4" leaves SSL off.
             Select Case ISsl
                 Case "1"
@@ -210,7 +210,7 @@ Public Class ComClass1
             End Select
 
             Dim mswObj As MSW.MSW = MSW.MSW.Get( _
-                IName, IPort, IAuth, ISmtpUser, ISmtpPass, IsslStatus, ISslType)
+                IName, IPort, IAuth, ISmtpUser, ISmtpPass, IsslStatus, IMaxBytes)
             mswObj.Timeout = ITimeout
             mswObj.From = IFrom
             mswObj.ReplyTo = IreplyTo
