@@ -85,7 +85,7 @@ namespace MSW {
         /// </summary>
         /// <returns>添付ファイルパス群</returns>
         public string[] List() {
-            var arr = new string[this.map.Count()];
+            var arr = new string[this.map.Count];
             this.map.Keys.CopyTo(arr, 0);
             return arr;
         }

@@ -98,10 +98,10 @@ namespace MSW {
         /// <returns>プロパティ情報の文字列表現</returns>
         public override string ToString() {
             var rets = new StringBuilder();
-            var pTypes = this.GetType().GetProperties();
+            var properties = this.GetType().GetProperties();
             // Lists every public property, including subclass ones; Pass is masked and a property
             // left null is shown empty.
-            foreach (var i in pTypes) rets.AppendLine(string.Format("{0} = {1}", i.Name, i.Name == nameof(Pass) ? "********" : i.GetValue(this, null)));
+            foreach (var i in properties) rets.AppendLine(string.Format("{0} = {1}", i.Name, i.Name == nameof(Pass) ? "********" : i.GetValue(this, null)));
             return rets.ToString();
         }
 

@@ -76,7 +76,7 @@ namespace MSWE
                 if (Files.Count > 0)
                 {
                     MultiPart multiPart = new MultiPart(new IPart[] { textPart });
-                    long Size = 0;
+                    long size = 0;
                     foreach (MSW.AttachInfo aif in Files.Get())
                     {
                         FileInfo fi = new FileInfo(aif.File);
@@ -92,12 +92,12 @@ namespace MSWE
                         {
                             multiPart.AddPart(new FilePart(fi.FullName));
                         }
-                        Size += fi.Length;
+                        size += fi.Length;
                     }
-                    Size = (Size * 3) / 2;
-                    if (Size > MaxBytes) // バイト
+                    size = (size * 3) / 2;
+                    if (size > MaxBytes) // バイト
                     {
-                        throw new Exception(string.Format("添付ファイルが大きすぎます({0}バイト)", Size));
+                        throw new Exception(string.Format("添付ファイルが大きすぎます({0}バイト)", size));
                     }
                     mw.MainPart = multiPart;
                 }
